@@ -217,7 +217,7 @@ Public Class AcScriptObjects_MapObjectdataExport
 									If tempFileName.Contains("<ODTABLENAME>") = True Then _
 										tempFileName = tempFileName.Replace("<ODTABLENAME>", tempODTableName)
 									If tempFileName.ToUpper.EndsWith(".DWG") = True Then _
-										tempFileName = tempFileName.Substring(1, tempFileName.Length - 4)
+										tempFileName = tempFileName.Substring(0, tempFileName.Length - 4)
 
 									If My.Computer.FileSystem.FileExists(tempFileName & ".xml") = True Then _
 										My.Computer.FileSystem.DeleteFile(tempFileName & ".xml")
@@ -226,6 +226,7 @@ Public Class AcScriptObjects_MapObjectdataExport
 
 									tempDT.WriteXml(tempFileName)
 									tempDT.WriteXmlSchema(tempFileName & "_Schema.xml")
+									rc = True
 								Else
 									'track first, if export fails in future
 									If tempODTableName.StartsWith("TPMDESC_") = True Then

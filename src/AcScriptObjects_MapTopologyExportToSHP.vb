@@ -314,7 +314,7 @@ Public Class AcScriptObjects_MapTopologyExportToSHP
 		End If
 
 		If ExportFileName.ToUpper.EndsWith(".DWG") = True Then
-			ExportFileName = ExportFileName.Substring(1, ExportFileName.Length - 4)
+			ExportFileName = ExportFileName.Substring(0, ExportFileName.Length - 4)
 		End If
 
 		Return ExportFileName
