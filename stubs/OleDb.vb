@@ -36,7 +36,11 @@ Namespace Global.System.Data.OleDb
 
     ''' <summary>The tables of the connection's own database, in a TABLE_NAME column.</summary>
     Public Function GetSchema(collectionName As String, restrictionValues As String()) As DataTable
-      Return Inner.GetSchema(collectionName, {Nothing, Inner.Database})
+      Dim schema As DataTable = Inner.GetSchema(collectionName)
+      For Each row As DataRow In schema.Rows.Cast(Of DataRow).ToList
+        If row("TABLE_SCHEMA").ToString <> Inner.Database Then schema.Rows.Remove(row)
+      Next
+      Return schema
     End Function
   End Class
 
