@@ -473,7 +473,7 @@ Namespace Autodesk.Gis.Map.Topology
             Dim line As LineString = CType(link.ToGeometry(Factory), LineString)
             topo.Elements.Add(New TopologyElement(line, link.Id))
             For Each endPoint As Point In {line.StartPoint, line.EndPoint}
-              If Not topo.Elements.Any(Function(e) e.Geometry.Dimension = 0 AndAlso e.Geometry.Coordinate.Equals2D(endPoint.Coordinate)) Then
+              If Not topo.Elements.Any(Function(e) e.Geometry.Dimension = 0 AndAlso e.Geometry.Coordinate.Equals2D(endPoint.Coordinate, 0.000001)) Then
                 topo.Elements.Add(New TopologyElement(endPoint, ObjectId.Null))
               End If
             Next
