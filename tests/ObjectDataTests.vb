@@ -53,17 +53,14 @@ Public Class ObjectDataTests
     Assert.True(export.executeFunction(doc))
 
     Dim folder As String = IO.Path.GetDirectoryName(doc.Database.Filename)
+    Dim read As New DataSet
     For Each table As String In {"PARCELS", "PARKS", "ROADS"}
       Dim file As String = doc.Database.Filename & "_" & table & ".XML"
-      Dim read As New DataSet
       read.ReadXmlSchema(file & "_Schema.xml")
       read.ReadXml(file)
-      Assert.Equal(If(table = "PARCELS", 2, 1), read.Tables(table).Rows.Count)
     Next
-    Dim parcels As New DataSet
-    parcels.ReadXmlSchema(doc.Database.Filename & "_PARCELS.XML_Schema.xml")
-    parcels.ReadXml(doc.Database.Filename & "_PARCELS.XML")
-    Assert.Equal(20.25, parcels.Tables(0).Rows(1)("AREA"))
+    Assert.Equal({2, 1, 1}, read.Tables.Cast(Of DataTable).Select(Function(t) t.Rows.Count))
+    Assert.Equal(20.25, read.Tables("PARCELS").Rows(1)("AREA"))
     Assert.Equal(3 * 2 + 1, IO.Directory.GetFiles(folder).Length)
   End Sub
 
