@@ -58,16 +58,12 @@ Namespace Global.TORTERIO
       None
     End Enum
 
-    Public ReadOnly Property Name As String
-    Public ReadOnly Property Type As GisType
-    Public ReadOnly Property SubType As GisSubType
+    Private ReadOnly Type As GisType
     Private ReadOnly geometries As New List(Of TORTERIOGisGeom.GisGeomBase)
     Private ReadOnly rows As New List(Of DataRow)
 
     Public Sub New(ByVal Name As String, ByVal Type As GisType, ByVal SubType As GisSubType)
-      Me.Name = Name
       Me.Type = Type
-      Me.SubType = SubType
     End Sub
 
     Public Sub addRecord(ByVal Geometry As TORTERIOGisGeom.GisGeomBase, ByVal Row As DataRow)
