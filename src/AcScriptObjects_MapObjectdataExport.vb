@@ -169,7 +169,7 @@ Public Class AcScriptObjects_MapObjectdataExport
 						If TempODTable.Trim.Length > 0 Then
 							If TempODTable.Contains("?") = True OrElse TempODTable.Contains("*") = True Then
 								For Each AvailableTable As String In AvailableODTables
-									If AvailableTable.ToUpper Like TempODTable.ToUpper Then
+									If AvailableTable.ToUpper Like TempODTable.Trim.ToUpper Then
 										' The collection is keyed by the upper-cased name, so a
 										' table matched by several entries is exported once, under
 										' its original spelling.
@@ -179,7 +179,7 @@ Public Class AcScriptObjects_MapObjectdataExport
 								Next
 							Else
 								For Each AvailableTable As String In AvailableODTables
-									If AvailableTable.ToUpper = TempODTable.ToUpper Then
+									If AvailableTable.ToUpper = TempODTable.Trim.ToUpper Then
 										If ExportODTablesCol.Contains(AvailableTable.ToUpper) = False Then _
 											ExportODTablesCol.Add(AvailableTable, AvailableTable.ToUpper)
 									End If
@@ -216,6 +216,8 @@ Public Class AcScriptObjects_MapObjectdataExport
 										tempFileName = tempFileName.Replace("<DWGNAME>", _AcDoc.Database.Filename)
 									If tempFileName.Contains("<ODTABLENAME>") = True Then _
 										tempFileName = tempFileName.Replace("<ODTABLENAME>", tempODTableName)
+									' The name ends in .XML (checked above): cut here, given again on writing.
+									tempFileName = tempFileName.Substring(0, tempFileName.Length - 4)
 									If tempFileName.ToUpper.EndsWith(".DWG") = True Then _
 										tempFileName = tempFileName.Substring(0, tempFileName.Length - 4)
 
@@ -224,7 +226,7 @@ Public Class AcScriptObjects_MapObjectdataExport
 									If My.Computer.FileSystem.FileExists(tempFileName & "_Schema.xml") = True Then _
 										My.Computer.FileSystem.DeleteFile(tempFileName & "_Schema.xml")
 
-									tempDT.WriteXml(tempFileName)
+									tempDT.WriteXml(tempFileName & ".xml")
 									tempDT.WriteXmlSchema(tempFileName & "_Schema.xml")
 									rc = True
 								Else

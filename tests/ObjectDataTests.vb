@@ -49,15 +49,15 @@ Public Class ObjectDataTests
   <Fact>
   Public Sub XmlExportWritesTheChosenTablesWithTheirSchema()
     Dim doc As Document = Drawings.Open(Tables)
-    Dim export As New ActiveExport With {.ODTableNames = "PAR*;roads"}
+    Dim export As New ActiveExport With {.ODTableNames = "PAR*, roads"}
     Assert.True(export.executeFunction(doc))
 
     Dim folder As String = IO.Path.GetDirectoryName(doc.Database.Filename)
     Dim read As New DataSet
     For Each table As String In {"PARCELS", "PARKS", "ROADS"}
-      Dim file As String = doc.Database.Filename & "_" & table & ".XML"
+      Dim file As String = doc.Database.Filename & "_" & table
       read.ReadXmlSchema(file & "_Schema.xml")
-      read.ReadXml(file)
+      read.ReadXml(file & ".xml")
     Next
     Assert.Equal({2, 1, 1}, read.Tables.Cast(Of DataTable).Select(Function(t) t.Rows.Count))
     Assert.Equal(20.25, read.Tables("PARCELS").Rows(1)("AREA"))
