@@ -186,13 +186,13 @@ Public Overloads Overrides Function executeFunction(ByVal AcadDoc As Autodesk.Au
           Case "Polygon/Fläche"
             'NIX
           Case "Netz/Linienzug"
-            ' When block names are set, nodes are limited to block references on the node
-            ' layers. Otherwise point, text and block objects on those layers are taken. With
-            ' both settings empty, no nodes are selected.
+            ' When block names are set, nodes are limited to block references of those names
+            ' on the node layers. Otherwise point, text and block objects on those layers are
+            ' taken. With both settings empty, no nodes are selected.
             If pBlockNamesNodes <> "" Then
               'Blöcke (direkt)
-              ss2 = TORTERIOAcTools.getSelectionSet_ByObjectType(AcadDoc.Editor, _
-                                                            "INSERT", _
+              objids2 = TORTERIOAcTools.getSelectionSet_ByDynamicBlockNames(AcadDoc.Editor, Nothing, _
+                                                            Me.pBlockNamesNodes, _
                                                             Me.pLayerNamesNodes, True, False, "")
 
             ElseIf pLayerNamesNodes <> "" Then
@@ -291,6 +291,7 @@ Public Overloads Overrides Function executeFunction(ByVal AcadDoc As Autodesk.Au
       End If
 
     Catch ex As Exception
+      TORTERIOMessaging.MessageAdd2("Unknown Error occured / Unbekannter Fehler aufgetreten", ex, TORTERIOMessaging.MsgTypes.All, False, Nothing)
     Finally
       'wieder auf vorherigen Layer stellen
       If acLayerId.IsValid Then AcadDoc.Database.Clayer = acLayerId

@@ -50,7 +50,7 @@ Public Class TopologyTests
       "<Entity id=""1"" type=""LINE"" layer=""ROADS"" points=""0,0 10,0""/><Entity id=""2"" type=""ARC"" layer=""ROADS"" points=""10,10"" radius=""10"" start=""270"" end=""360""/>" &
       "<Entity id=""3"" type=""INSERT"" layer=""NODES"" points=""0,0"" block=""NODE""/><Entity id=""4"" type=""INSERT"" layer=""NODES"" points=""10,0"" block=""NODE""/>" &
       "<Entity id=""5"" type=""POINT"" layer=""NODES"" points=""20,10""/><Entity id=""6"" type=""TEXT"" layer=""TREES"" points=""3,3"" text=""Linde""/>" &
-      "<Entity id=""7"" type=""POINT"" layer=""TREES"" points=""4,4""/>")
+      "<Entity id=""7"" type=""POINT"" layer=""TREES"" points=""4,4""/><Entity id=""8"" type=""INSERT"" layer=""NODES"" points=""20,10"" block=""VALVE""/>")
     Dim network As New ActiveCreate With {.TopologyName = "ROADNET", .TopologyType = "Netz/Linienzug", .LayerNamesGeometryStr = "ROADS",
                                           .LayerNamesNodesStr = "NODES", .BlockNamesNodesStr = "NODE"}
     Assert.True(network.executeFunction(doc))
