@@ -254,6 +254,7 @@ Public Class AcScriptObjects_MapTopologyExportToSHP
 								'ok
 							Else
 								'error
+								rc = False
 							End If
 						End If
 					End If

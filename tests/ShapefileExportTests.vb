@@ -42,10 +42,15 @@ Public Class ShapefileExportTests
   End Sub
 
   <Fact>
-  Public Sub MissingTopologyIsReported()
+  Public Sub MissingTopologyOrAFailedWriteIsReported()
     Dim doc As Document = Drawings.Open(Drawing)
     Assert.False(New ActiveExportShp With {.TopoName = "Nothing"}.executeFunction(doc))
     Assert.True(HasMessage("Topology does not exist 'Nothing'") OrElse HasMessage("Topologie existiert nicht 'Nothing'"))
+
+    Assert.True(Build(doc, "Parcels", "Polygon/Fläche", "PARCELS"))
+    IO.File.WriteAllText(IO.Path.ChangeExtension(doc.Database.Filename, Nothing), "a file where the export folder would be")
+    Assert.False(New ActiveExportShp With {.TopoName = "Parcels", .ExportFileName = "<DWGNAME>/<TOPOLOGYNAME>.shp"}.executeFunction(doc))
+    Assert.True(HasMessage("Could not write SHP-dataset"))
   End Sub
 
 End Class
