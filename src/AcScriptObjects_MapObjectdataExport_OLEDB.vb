@@ -134,7 +134,7 @@ Public Class AcScriptObjects_MapObjectdataExport_OLEDB
                                 ' upper-cased, so matching ignores case.
                                 If xpOdTableName.Contains("?") OrElse xpOdTableName.Contains("*") Then 'Wildchar found -> Check if available object-data table is like ...
                                     For Each xdbOdTable As String In dbOdTable
-                                        If xdbOdTable.ToUpper Like xpOdTableName.ToUpper Then 'Found matching object-data table, have to add to Collection
+                                        If xdbOdTable.ToUpper Like xpOdTableName.Trim.ToUpper Then 'Found matching object-data table, have to add to Collection
                                             ' Keys are upper-case names, so a table matched by
                                             ' several filters, for example "A*" and "ABC", is
                                             ' added only once. The stored value keeps the original
@@ -147,7 +147,7 @@ Public Class AcScriptObjects_MapObjectdataExport_OLEDB
                                     Next
                                 Else 'No wildchar found -> Check if available object-data table is equal ...
                                     For Each xdbOdTable As String In dbOdTable
-                                        If xdbOdTable.ToUpper = xpOdTableName.ToUpper Then 'Found identic object-data table, have to add to collelction
+                                        If xdbOdTable.ToUpper = xpOdTableName.Trim.ToUpper Then 'Found identic object-data table, have to add to collelction
                                             If Not xEvalFC.Contains(xdbOdTable.ToUpper) Then 'Add to Collection if not already there
                                                 xEvalFC.Add(xdbOdTable, xdbOdTable.ToUpper)
                                             End If
@@ -434,6 +434,7 @@ Public Class AcScriptObjects_MapObjectdataExport_OLEDB
             Else 'Tabelle existiert nicht
                 'NOP, filtering
             End If
+            xRes = True
         Catch ex As Exception
             Throw New Exception("Fehler bei Tabelle löschen", ex)
         Finally
@@ -512,7 +513,7 @@ Public Class AcScriptObjects_MapObjectdataExport_OLEDB
                         Case GetType(Integer).FullName
                             xcmdStr = xcmdStr & "INT NULL"
                         Case GetType(Long).FullName
-                            xcmdStr = xcmdStr & "INT NULL"
+                            xcmdStr = xcmdStr & "BIGINT NULL"
                         Case GetType(Integer).FullName
                             xcmdStr = xcmdStr & "BIGINT NULL"
                         Case GetType(Double).FullName
@@ -600,6 +601,7 @@ Public Class AcScriptObjects_MapObjectdataExport_OLEDB
             End If
             xCmd.ExecuteNonQuery()
         Catch ex As Exception
+            TORTERIOMessaging.MessageAdd2("Error executing SQL-command / Fehler bei Ausführung des SQL-Befehls", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.Err, , Nothing)
             xRes = False
         Finally
             If Not xCmd Is Nothing Then

@@ -26,7 +26,7 @@ Public Class OleDbExportTests
   Public Sub ExportCreatesTheTablesAndRefillsThemOnTheNextRun()
     Query("DROP TABLE IF EXISTS PARCELS, NOTES")
     Dim doc As Document = Drawings.Open(Tables)
-    Dim export As New ActiveExportOleDb With {.ODTableNames = "PARC*;notes", .OleDbConnStr = ConnStr}
+    Dim export As New ActiveExportOleDb With {.ODTableNames = "PARC*; notes", .OleDbConnStr = ConnStr}
     Assert.True(export.executeFunction(doc))
     Assert.True(export.executeFunction(doc))
 
