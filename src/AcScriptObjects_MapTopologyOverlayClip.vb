@@ -48,11 +48,11 @@ Imports TORTERIO.CBox.CBoxToolsCAD
         Get
             Dim retVal As String = "AutoCAD Map 3D, Autodesk Civil 3D"
             Try
-                Dim MStr As String = Autodesk.AutoCAD.DatabaseServices.HostApplicationServices.Current.MachineRegistryProductRootKey
+                Dim productRootKey As String = Autodesk.AutoCAD.DatabaseServices.HostApplicationServices.Current.MachineRegistryProductRootKey
                 ' If the product key is absent, GetValue yields Nothing and ToString throws.
                 ' The empty catch then keeps the non-empty product list, so the host counts as
                 ' unsupported.
-                Dim ProductName As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\" & MStr, "ProductName", "").ToString
+                Dim ProductName As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\" & productRootKey, "ProductName", "").ToString
                 ' ToUpper makes the match case-insensitive, so any product name containing
                 ' "Map 3D" or "Civil 3D" in any casing is accepted.
                 If ProductName.ToUpper.Contains("MAP 3D") OrElse ProductName.ToUpper.Contains("CIVIL 3D") Then retVal = ""

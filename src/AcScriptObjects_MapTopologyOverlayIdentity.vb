@@ -47,10 +47,10 @@ Imports TORTERIO.CBox.CBoxToolsCAD
         Get
             Dim retVal As String = "AutoCAD Map 3D, Autodesk Civil 3D"
             Try
-                Dim MStr As String = Autodesk.AutoCAD.DatabaseServices.HostApplicationServices.Current.MachineRegistryProductRootKey
+                Dim productRootKey As String = Autodesk.AutoCAD.DatabaseServices.HostApplicationServices.Current.MachineRegistryProductRootKey
                 ' A missing product key makes GetValue return Nothing, so ToString throws. The
                 ' empty catch keeps the product list, and the host counts as unsupported.
-                Dim ProductName As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\" & MStr, "ProductName", "").ToString
+                Dim ProductName As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\" & productRootKey, "ProductName", "").ToString
                 ' Case-insensitive substring match on the product name.
                 If ProductName.ToUpper.Contains("MAP 3D") OrElse ProductName.ToUpper.Contains("CIVIL 3D") Then retVal = ""
             Catch ex As Exception
