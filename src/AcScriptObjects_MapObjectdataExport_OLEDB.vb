@@ -43,18 +43,18 @@ Public Class AcScriptObjects_MapObjectdataExport_OLEDB
         Get
             ' An empty string means the host requirement is met. The product list stays in place
             ' whenever the registry lookup fails or the product name does not match.
-            Dim xread As String = "AutoCAD Map 3D, Autodesk Civil 3D"
+            Dim xBaseSoftware As String = "AutoCAD Map 3D, Autodesk Civil 3D"
             Try
                 Dim acVersion As String = Autodesk.AutoCAD.DatabaseServices.HostApplicationServices.Current.MachineRegistryProductRootKey
                 Dim APPName As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\" & acVersion, "ProductName", "").ToString
                 ' ToUpper makes the product name check ignore case.
                 If APPName.ToUpper.Contains("MAP 3D") OrElse
                     APPName.ToUpper.Contains("CIVIL 3D") Then
-                    xread = ""
+                    xBaseSoftware = ""
                 End If
             Catch ex As Exception
             End Try
-            Return xread
+            Return xBaseSoftware
         End Get
     End Property
 
@@ -90,8 +90,7 @@ Public Class AcScriptObjects_MapObjectdataExport_OLEDB
     Private pOleDbConnStr As String = "Provider=SQLOLEDB;Data Source=sqlserver.example\SQLEXPRESS;Integrated Security=SSPI;Initial Catalog=MapExport"
     Public Overrides Function executeFunction(AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document) As Boolean
         Dim xRes As Boolean = False
-        Dim xThisAssy As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
-        If IsActivated(xThisAssy) Then
+        If IsActivated(System.Reflection.Assembly.GetExecutingAssembly()) Then
             Dim xDoc As Autodesk.AutoCAD.ApplicationServices.Document = Nothing
             Dim xTrans As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
             Dim xOleDBConn As System.Data.OleDb.OleDbConnection = Nothing
@@ -125,7 +124,7 @@ Public Class AcScriptObjects_MapObjectdataExport_OLEDB
                         Dim dbOdTable As System.Collections.ArrayList = getMapODTableNames() 'All available object-data tables
                         ' Commas and semicolons are both separators: "AB*,CD;EF" gives three
                         ' filters, and empty entries are skipped below.
-                        Dim xEvalDef() As String = pODTableNames.Replace(",", ";").Split(";") 'Filter-strings to be evaluated
+                        Dim xEvalDef() As String = pODTableNames.Replace(",", ";").Split(";"c) 'Filter-strings to be evaluated
                         For Each xpOdTableName As String In xEvalDef 'Check Filter-strings against available object-data tables
                             If xpOdTableName.Trim.Length > 0 Then
                                 ' Only ? or * switches to the Like test. Within that test, VB Like
@@ -241,7 +240,7 @@ Public Class AcScriptObjects_MapObjectdataExport_OLEDB
                                                     Case GetType(Double).FullName
                                                         xeFValues = xeFValues & "?,"
                                                         xeFParams.Add(xValue)
-                                                    Case GetType(Boolean).ToString
+                                                    Case GetType(Boolean).FullName
                                                         xeFValues = xeFValues & "?,"
                                                         xeFParams.Add(xValue)
                                                     ' An unsupported type is reported and written as
@@ -415,8 +414,7 @@ Public Class AcScriptObjects_MapObjectdataExport_OLEDB
                                    ByRef DS As DataSet) As Boolean
         Dim xRes As Boolean = True
         For Each xTab As DataTable In DS.Tables
-            Dim xres2 As Boolean = deleteTable(DbConn, xTab.TableName)
-            If Not xres2 Then xRes = False
+            If Not deleteTable(DbConn, xTab.TableName) Then xRes = False
         Next
 
         Return xRes
@@ -513,8 +511,6 @@ Public Class AcScriptObjects_MapObjectdataExport_OLEDB
                         Case GetType(Integer).FullName
                             xcmdStr = xcmdStr & "INT NULL"
                         Case GetType(Long).FullName
-                            xcmdStr = xcmdStr & "BIGINT NULL"
-                        Case GetType(Integer).FullName
                             xcmdStr = xcmdStr & "BIGINT NULL"
                         Case GetType(Double).FullName
                             xcmdStr = xcmdStr & "FLOAT NULL"
