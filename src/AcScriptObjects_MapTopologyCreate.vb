@@ -268,20 +268,15 @@ Public Overloads Overrides Function executeFunction(ByVal AcadDoc As Autodesk.Au
         If Not ss1 Is Nothing AndAlso ss1.Count > 0 Then
             Select Case Me.pTopologyType
               Case "Polygon/Fläche"
-
-                Dim lnkIDs As ObjectIdCollection = Nothing  'neue Label
-
                 ' The last argument selects the topology kind: 0 polygon, 1 network, 2 point.
                 ' For a polygon, no node collection is passed, but the label ids are.
-                RetBoolean = TORTERIOMapConn.MapTopoCreate(AcadDoc, objids1, lnkIDs, objids3, Me.pTopologyName, Me.pIgnoreIncompleteAreas, 0)
+                RetBoolean = TORTERIOMapConn.MapTopoCreate(AcadDoc, objids1, Nothing, objids3, Me.pTopologyName, Me.pIgnoreIncompleteAreas, 0)
               Case "Netz/Linienzug"
                 RetBoolean = TORTERIOMapConn.MapTopoCreate(AcadDoc, objids1, objids2, objids3, Me.pTopologyName, Me.pIgnoreIncompleteAreas, 1)
               Case "Punkt"
-                Dim lnkIDs As ObjectIdCollection = Nothing
-                Dim objids4b As ObjectIdCollection = Nothing
                 ' For a point topology the selected objects go in the node position, and the
                 ' geometry and label positions are Nothing.
-                RetBoolean = TORTERIOMapConn.MapTopoCreate(AcadDoc, lnkIDs, objids1, objids4b, Me.pTopologyName, Me.pIgnoreIncompleteAreas, 2)
+                RetBoolean = TORTERIOMapConn.MapTopoCreate(AcadDoc, Nothing, objids1, Nothing, Me.pTopologyName, Me.pIgnoreIncompleteAreas, 2)
             End Select
 
         Else
@@ -480,12 +475,10 @@ Private pIgnoreIncompleteAreas As Boolean = True
       ''' </summary>
       Public Overrides Function ConvertFrom(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object) As Object
           Dim back As String = pID(0)
-          Dim found As Boolean = False
 
           For i As Integer = pID.GetLowerBound(0) To pID.GetUpperBound(0)
               If pArr(i) = CStr(value) Then
                   back = pID(i)
-                  found = True
                   Exit For
               End If
           Next
@@ -498,7 +491,7 @@ Private pIgnoreIncompleteAreas As Boolean = True
           Dim found As Boolean = False
 
           For i As Integer = pID.GetLowerBound(0) To pID.GetUpperBound(0)
-              If pID(i).ToString = CStr(value) Then
+              If pID(i) = CStr(value) Then
                   back = pArr(i)
                   found = True
                   Exit For
