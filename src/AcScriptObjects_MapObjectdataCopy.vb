@@ -114,13 +114,10 @@ Public Class AcScriptObjects_MapObjectdataCopy
 
     Dim RetVal As Boolean = False
 
-    Dim myAssembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
-
-    If IsActivated(myAssembly) = True Then
+    If IsActivated(System.Reflection.Assembly.GetExecutingAssembly()) = True Then
 
       Dim doc As Document = Nothing
       Dim docLock As DocumentLock = Nothing
-      Dim trx As Transaction = Nothing
 
       Dim blnSourceODTableExists As Boolean = False
       Dim blnDestODTableExists As Boolean = False
@@ -132,9 +129,6 @@ Public Class AcScriptObjects_MapObjectdataCopy
 
         Try
 
-          Dim strSourceODTableName As String = pSourceODTableName
-          Dim strDestODTableName As String = pDestODTableName
-
           doc = AcadDocument_Current
           ' The document stays locked for the whole table copy and is released in Finally, even
           ' when an exception occurs.
@@ -144,8 +138,8 @@ Public Class AcScriptObjects_MapObjectdataCopy
           For Each strODTable As String In strODTables
             ' Table names are compared without regard to case, so "Backup" and "BACKUP" count as
             ' the same table.
-            If strODTable.ToUpper = strSourceODTableName.ToUpper Then blnSourceODTableExists = True
-            If strODTable.ToUpper = strDestODTableName.ToUpper Then blnDestODTableExists = True
+            If strODTable.ToUpper = pSourceODTableName.ToUpper Then blnSourceODTableExists = True
+            If strODTable.ToUpper = pDestODTableName.ToUpper Then blnDestODTableExists = True
             ' Stops scanning once both names have been found.
             If blnSourceODTableExists = True AndAlso blnDestODTableExists = True Then Exit For
           Next
@@ -157,9 +151,9 @@ Public Class AcScriptObjects_MapObjectdataCopy
 
             ' Content is copied only after the structure copy succeeds, so a failed structure
             ' copy never gets rows written into it.
-            If TORTERIO.TORTERIOMapConn.copyTableStructure(strSourceODTableName, strDestODTableName, pDestODTableReplace) = True Then
+            If TORTERIO.TORTERIOMapConn.copyTableStructure(pSourceODTableName, pDestODTableName, pDestODTableReplace) = True Then
 
-              If TORTERIO.TORTERIOMapConn.copyTableContent(doc.Database, strSourceODTableName, strDestODTableName) = True Then
+              If TORTERIO.TORTERIOMapConn.copyTableContent(doc.Database, pSourceODTableName, pDestODTableName) = True Then
                 RetVal = True
               End If
             End If
@@ -171,10 +165,6 @@ Public Class AcScriptObjects_MapObjectdataCopy
           TORTERIOMessaging.MessageAdd2("Unknown Error occured / Unbekannter Fehler aufgetreten", ex)
           RetVal = False
         Finally
-          If Not trx Is Nothing Then
-            trx.Dispose()
-            trx = Nothing
-          End If
           If Not docLock Is Nothing Then
             docLock.Dispose()
             docLock = Nothing

@@ -183,8 +183,6 @@ Public Class AcScriptObjects_MapTopologyExportToSHP
 		Dim rc As Boolean = False
 
 		If Me.IsActivated(System.Reflection.Assembly.GetExecutingAssembly) = True Then
-			Dim _AcDoc As Autodesk.AutoCAD.ApplicationServices.Document = Nothing
-			Dim _AcDocLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = Nothing
 			Dim _AcTransaction As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
 
 			Try
@@ -269,10 +267,6 @@ Public Class AcScriptObjects_MapTopologyExportToSHP
 				If Not _AcTransaction Is Nothing Then
 					_AcTransaction.Dispose()
 					_AcTransaction = Nothing
-				End If
-				If Not _AcDocLock Is Nothing Then
-					_AcDocLock.Dispose()
-					_AcDocLock = Nothing
 				End If
 			End Try
 		Else
